@@ -97,7 +97,7 @@ Module Module1
             strPfad &= "\"
         End If
 
-        strSchulfixPfad = strPfad & "Schulfix.exe"
+        strSchulfixPfad = strPfad & "schulfix.exe"
         strImportFile = strPfad & "palm.imp"
         strExportFile = strPfad & "palm.exp"
         strSchulfixLogFile = strPfad & "palm.log"
