@@ -1,7 +1,8 @@
 /* Stand-in for GetPrivateProfileStringA of Windows' kernel32, for Mono on Linux, where
  * Module1's Declare finds libkernel32.so beside the exe. It reads one value of an INI file:
  * section and key match without regard to case, blanks around key and value are dropped,
- * backslashes in the file's path are taken as slashes. Returns the length copied. */
+ * backslashes in the file's path are taken as slashes. Returns the number of characters copied,
+ * as the A function does on a one-byte code page, though Mono hands strings over as UTF-8. */
 #include <ctype.h>
 #include <stdio.h>
 #include <string.h>
@@ -23,6 +24,8 @@ static int copy(char *dest, int size, const char *src)
     if (n > size - 1) n = size - 1;
     memcpy(dest, src, n);
     dest[n] = '\0';
+    for (src = dest; *src; src++)
+        if ((*src & 0xC0) == 0x80) n--;
     return n;
 }
 

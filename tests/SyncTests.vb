@@ -1,0 +1,34 @@
+Imports System.IO
+Imports Xunit
+
+Public Class SyncTests
+    Private Shared ReadOnly F As String = Programm.F
+    Private Shared ReadOnly S As String = Programm.S
+
+    <Fact>
+    Sub GanzeSynchronisationUeberHttp()
+        Using p As New Programm("NachSyncBeenden=1")
+            Assert.Equal("TBL" & F & "start" & F & F, p.Anmelden())
+            Dim zeilen As String = "NO" & F & "1" & F & "7" & F & "2" & S & "NO" & F & "1" & F & "8" & F & "3" & S
+            Assert.Equal(42, p.TabellenSenden(New Dictionary(Of String, String) From {{"NO", zeilen}}))
+            Assert.Equal("DEL2" & F & "start", p.Senden("schulfix_start"))
+            Dim antworten As List(Of String) = p.Empfangen()
+            Assert.Contains("EXP" & F & "NO" & F & "1" & F & "7" & F & "2", antworten)
+            Assert.Contains("EXP" & F & "NO" & F & "1" & F & "8" & F & "3", antworten)
+            Assert.True(p.Prozess.WaitForExit(10000))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub ServerPasswortAusDerIniWirdGeprueft()
+        ' The INI's layout: every tenth character from the 15th on, a ¼ for a place left empty.
+        Dim feld As Char() = New String("x"c, 70).ToCharArray
+        For j As Integer = 1 To 6
+            feld(4 + j * 10) = If(j <= 5, "Tafel"(j - 1), Chr(188))
+        Next
+        Using p As New Programm("ServerPasswort=" & New String(feld))
+            Assert.Equal("FEHLER" & F & "PWD" & F & "ungültiges Server-Passwort!" & F, p.Senden("sfo_CHK" & Programm.Kodieren("Tafe", 25)))
+            Assert.Equal("sfo_USR", p.Senden("sfo_CHK" & Programm.Kodieren("Tafel", 25), bGet:=True))
+        End Using
+    End Sub
+End Class
