@@ -68,8 +68,8 @@ Module Module1
             End
         End If
 
-        strBildPfad = strPfad & "Smartphone.ns\bilder\"
-        strBildPfadImport = strBildPfad & "import\"
+        strBildPfad = (strPfad & "Smartphone.ns\bilder\").Replace("\"c, Path.DirectorySeparatorChar)
+        strBildPfadImport = strBildPfad & "import" & Path.DirectorySeparatorChar
         If Directory.Exists(strBildPfad) = False Then Directory.CreateDirectory(strBildPfad)
         If Directory.Exists(strBildPfadImport) = False Then Directory.CreateDirectory(strBildPfadImport)
 

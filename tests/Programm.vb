@@ -88,17 +88,15 @@ Friend Class Programm
         Return n
     End Function
 
-    ' From DEL_NEXT to the last EXP_OK; returns every answer of the EXP phase.
+    ' From DEL_NEXT to the last EXP_OK; returns every answer on the way.
     Public Function Empfangen() As List(Of String)
-        Dim a As String
-        Do
-            a = Senden("DEL_NEXT")
-        Loop Until a = "EXP" & F & "start"
         Dim antworten As New List(Of String)
         Do
-            a = Senden("EXP_OK")
-            antworten.Add(a)
-        Loop Until a = "Daten komplett uebertragen" OrElse antworten.Count > 1000
+            antworten.Add(Senden("DEL_NEXT"))
+        Loop Until antworten.Last = "EXP" & F & "start"
+        Do
+            antworten.Add(Senden("EXP_OK"))
+        Loop Until antworten.Last = "Daten komplett uebertragen" OrElse antworten.Count > 1000
         Return antworten
     End Function
 
