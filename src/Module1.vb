@@ -145,7 +145,11 @@ Module Module1
         Console.WriteLine(" ")
         Console.WriteLine("Warte auf Verbindungsaufbau vom Smartphone... ")
 
-        Main_http(strPort, strIPAddresse, CStr(strCommand))
+        If strProtokoll = "socket" Then
+            Main_socket(strPort, strIPAddresse, CStr(strCommand))
+        Else
+            Main_http(strPort, strIPAddresse, CStr(strCommand))
+        End If
 
     End Sub
 

@@ -60,9 +60,22 @@ Friend Class Programm
     Public Function Senden(ByVal str As String, Optional ByVal bGet As Boolean = False) As String
         Using wc As New WebClient
             wc.Encoding = Encoding.UTF8
-            If bGet Then Return Kodieren(wc.DownloadString("http://127.0.0.1:" & Port & "/?Schulfix=" & Uri.EscapeDataString(Kodieren(str))))
-            Return Kodieren(wc.UploadString("http://127.0.0.1:" & Port & "/", Kodieren(str)))
+            If bGet Then Return Wiederholen(Function() Kodieren(wc.DownloadString("http://127.0.0.1:" & Port & "/?Schulfix=" & Uri.EscapeDataString(Kodieren(str)))))
+            Return Wiederholen(Function() Kodieren(wc.UploadString("http://127.0.0.1:" & Port & "/", Kodieren(str))))
         End Using
+    End Function
+
+    ' The console shows the port before the listener starts: a refused connection is tried again.
+    Public Shared Function Wiederholen(Of T)(ByVal f As Func(Of T)) As T
+        For versuch As Integer = 1 To 100
+            Try
+                Return f()
+            Catch ex As Exception When versuch < 100 AndAlso (TypeOf ex Is SocketException OrElse
+                TypeOf ex Is WebException AndAlso CType(ex, WebException).Status = WebExceptionStatus.ConnectFailure)
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+        Return Nothing
     End Function
 
     ' Logs in as the stand-in's user, up to the list of tables.
