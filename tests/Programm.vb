@@ -30,6 +30,7 @@ Friend Class Programm
         info.WorkingDirectory = Ordner
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
+        info.StandardOutputEncoding = Encoding.UTF8
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         Prozess = Process.Start(info)
         AddHandler Prozess.OutputDataReceived, Sub(o, e)
@@ -51,6 +52,16 @@ Friend Class Programm
             End SyncLock
         End Get
     End Property
+
+    ' The INI line for a server password, in its layout: every tenth character from the 15th on,
+    ' a ¼ for a place left empty.
+    Public Shared Function ServerPasswort(ByVal strPWD As String) As String
+        Dim feld As Char() = New String("x"c, 10 * strPWD.Length + 20).ToCharArray
+        For j As Integer = 1 To strPWD.Length + 1
+            feld(4 + j * 10) = If(j <= strPWD.Length, strPWD(j - 1), Chr(188))
+        Next
+        Return "ServerPasswort=" & New String(feld) & vbLf
+    End Function
 
     Public Shared Function Kodieren(ByVal str As String, Optional ByVal n As Integer = 17) As String
         Return String.Concat(str.Select(Function(c) ChrW(AscW(c) Xor n)))
@@ -79,10 +90,10 @@ Friend Class Programm
     End Function
 
     ' Logs in as the stand-in's user, up to the list of tables.
-    Public Function Anmelden(Optional ByVal strExp As String = "0", Optional ByVal strServerPWD As String = "") As String
-        Senden("sfo_CHK" & Kodieren(strServerPWD, 25))
-        Senden("sfo_USRLehrer")
-        Senden("sfo_PWDgeheim")
+    Public Function Anmelden(Optional ByVal strExp As String = "0", Optional ByVal strUser As String = "Lehrer", Optional ByVal strPWD As String = "geheim") As String
+        Senden("sfo_CHK")
+        Senden("sfo_USR" & strUser)
+        Senden("sfo_PWD" & strPWD)
         Senden("sfo_VSH0")
         Senden("sfo_EXP" & strExp)
         Return Senden("sfo_DBV8600")

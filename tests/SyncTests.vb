@@ -21,12 +21,7 @@ Public Class SyncTests
 
     <Fact>
     Sub ServerPasswortAusDerIniWirdGeprueft()
-        ' The INI's layout: every tenth character from the 15th on, a ¼ for a place left empty.
-        Dim feld As Char() = New String("x"c, 70).ToCharArray
-        For j As Integer = 1 To 6
-            feld(4 + j * 10) = If(j <= 5, "Tafel"(j - 1), Chr(188))
-        Next
-        Using p As New Programm("ServerPasswort=" & New String(feld))
+        Using p As New Programm(Programm.ServerPasswort("Tafel"))
             Assert.Equal("FEHLER" & F & "PWD" & F & "ungültiges Server-Passwort!" & F, p.Senden("sfo_CHK" & Programm.Kodieren("Tafe", 25)))
             Assert.Equal("sfo_USR", p.Senden("sfo_CHK" & Programm.Kodieren("Tafel", 25), bGet:=True))
         End Using
