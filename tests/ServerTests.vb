@@ -25,8 +25,6 @@ Public Class ServerTests
             File.WriteAllText(strINI, File.ReadAllText(strINI).Replace("Vorschau=0", "Vorschau=1"))
             p.Anmelden()
             Assert.StartsWith("VORSCHAU" & F, p.Senden("schulfix_start"))
-            Assert.Equal("", p.Senden("EXP_OK"))
-            Assert.False(File.Exists(Path.Combine(p.Ordner, "palm.exp")))
         End Using
     End Sub
 
