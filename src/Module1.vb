@@ -306,7 +306,6 @@ Module Module1
                                     SendData(response_string, response)
                                 Else
                                     bSyncLaeuft = True
-                                    strSocket = ""
                                     strPasswortResetGUID = ""
                                     Dim strPWD_Schirm As String = Mid(request, 8)
                                     If strPWD_Schirm <> KodierenPWD(strPWD_PC) Then
@@ -315,6 +314,7 @@ Module Module1
                                         Console.WriteLine("ungültiges Server-Passwort vom Smartphone empfangen...")
                                         bSyncLaeuft = False
                                     Else
+                                        strSocket = ""
                                         DateiLöschen(strImportFile)
                                         DateiLöschen(strExportFile)
                                         DateiLöschen(strSchulfixLogFile)

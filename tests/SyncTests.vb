@@ -23,6 +23,9 @@ Public Class SyncTests
     Sub ServerPasswortAusDerIniWirdGeprueft()
         Using p As New Programm(Programm.ServerPasswort("Tafel"))
             Assert.Equal("FEHLER" & F & "PWD" & F & "ungültiges Server-Passwort!" & F, p.Senden("sfo_CHK" & Programm.Kodieren("Tafe", 25)))
+            p.Senden("sfo_USRLehrer")
+            p.Senden("sfo_PWDgeheim")
+            Assert.StartsWith("FEHLER" & F, p.Senden("schulfix_start"))
             Assert.Equal("sfo_USR", p.Senden("sfo_CHK" & Programm.Kodieren("Tafel", 25), bGet:=True))
         End Using
     End Sub
