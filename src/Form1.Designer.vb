@@ -85,7 +85,7 @@ Partial Class Form1
         Me.txtStatus.Location = New System.Drawing.Point(7, 109)
         Me.txtStatus.Multiline = True
         Me.txtStatus.Name = "txtStatus"
-        Me.txtStatus.Size = New System.Drawing.Size(465, 93)
+        Me.txtStatus.Size = New System.Drawing.Size(465, 24)
         Me.txtStatus.TabIndex = 5
         Me.txtStatus.Text = "Warte auf Verbindung ..."
         '

@@ -1,10 +1,13 @@
 Imports Xunit
 
-' The three check boxes of the settings dialog, on a real Form1 (under Xvfb).
+' The three check boxes of the settings dialog, on a real Form1 (under Xvfb), not hidden by the status box.
 Public Class Form1Tests
     <Fact>
     Sub KontrollkaestchenWirken()
         Using f As New Form1
+            For Each c As System.Windows.Forms.Control In {f.chkNeedPassword, f.txtPassword, f.chkPasswordChar}
+                Assert.False(f.txtStatus.Bounds.IntersectsWith(c.Bounds), c.Name)
+            Next
             f.chkNeedPassword.Checked = True
             Assert.True(f.txtPassword.Enabled AndAlso f.chkPasswordChar.Enabled)
             f.chkNeedPassword.Checked = False
