@@ -424,7 +424,7 @@ Module Module1
                                 Dim fsExportMode As New FileStream(strImportFile, FileMode.Create)
                                 Dim swExport As New StreamWriter(fsExportMode, Encoding.Default)
                                 arrImport = strImportDaten.Split(CChar(SatzT))
-                                Dim strP3 As Long = InStr(strImportDaten, "SB3", CompareMethod.Binary)
+                                Dim strP3 As Long = InStr(SatzT & strImportDaten, SatzT & "SB3" & FeldT, CompareMethod.Binary)
                                 If strP3 > 0 Then strImportDaten = Left(strImportDaten, strP3 - 1)
 
                                 swExport.WriteLine(strImportDaten)
