@@ -7,11 +7,15 @@ Public Class Form1
     Private Sub chkRunWithWindows_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chkRunWithWindows.CheckedChanged
         If chkRunWithWindows.Checked Then
             ' Per-user Run entry, so Windows starts the exe next to this assembly at logon.
-            My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run\").SetValue("SchulfixSmartphoneSync", My.Application.Info.DirectoryPath & "\SchulfixSmartphoneSync.exe")
+            Using key = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run\")
+                key.SetValue("SchulfixSmartphoneSync", My.Application.Info.DirectoryPath & "\SchulfixSmartphoneSync.exe")
+            End Using
 
         Else
             ' False means DeleteValue raises no error when the entry is already gone.
-            My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run\", True).DeleteValue("SchulfixSmartphoneSync", False)
+            Using key = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run\", True)
+                key.DeleteValue("SchulfixSmartphoneSync", False)
+            End Using
         End If
     End Sub
 
