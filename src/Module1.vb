@@ -358,7 +358,7 @@ Module Module1
 
 
                                 arrExportTabellen = New String(41) {}
-                                If strDBVersion = 8181 Then
+                                If Val(strDBVersion) = 8181 Then
                                     arrExportTabellen(0) = "P_DB" & Chr(164) & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL'"
                                     arrExportTabellen(1) = "P_NO" & Chr(164) & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL'"
                                     arrExportTabellen(15) = "NM" & Chr(164) & "'SchNr','NL_Nr','Note','PF','NoSys'"
@@ -367,7 +367,7 @@ Module Module1
                                     arrExportTabellen(1) = "P_NO" & Chr(164) & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL','bE4_als_G1_ausgeben'"
                                     arrExportTabellen(15) = "NM" & Chr(164) & "'SchNr','NL_Nr','Note','PF','NoSys','strRes1','Status'"
                                 End If
-                                If strDBVersion < 8550 Then
+                                If Val(strDBVersion) < 8550 Then
                                     arrExportTabellen(14) = "NL" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
                                     arrExportTabellen(16) = "NL_NN" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
                                 Else
@@ -1291,7 +1291,7 @@ CheckFurtherData:
                                 ExportIndexBilder = 0
                                 strImportDaten = ""
 
-                                j = CInt(strDBVersion)
+                                j = Val(strDBVersion)
                                 If j <= 8181 Then
                                     arrExportTabellen = New String(39) {}
                                     arrExportTabellen(0) = "P_DB" & Chr(164) & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL'"
