@@ -467,7 +467,7 @@ Module Module1
                         request = ""
                     ElseIf Left(request, 8) = "DEL_NEXT" Then
                         If IsNothing(arrExportTabellen) Then
-                            Exit Sub
+                            Continue Do
                         End If
                         If ExportIndex > UBound(arrExportTabellen) Then
                             response_string = "EXP" & FeldT & "start"
