@@ -874,12 +874,13 @@ WeiterSync:
                 ico = CType(converter.ConvertFrom(arrB), Image)
                 converter = Nothing
                 Dim bPfadeOK As Boolean = PfadImOrdner(strBildPfadImport, strBildPfadImport & arr(1) & "_" & arr(2) & ".jpg") AndAlso PfadImOrdner(strBildPfad, strBildPfad & arr(1) & "_" & arr(2) & ".bmp")
-                If bPfadeOK Then
+                If bPfadeOK AndAlso ico IsNot Nothing Then
                     If DateiLöschen(strBildPfadImport & arr(1) & "_" & arr(2) & ".jpg") Then
                         ico.Save(strBildPfadImport & arr(1) & "_" & arr(2) & ".jpg", System.Drawing.Imaging.ImageFormat.Jpeg)
                         DateiLöschen(strBildPfad & arr(1) & "_" & arr(2) & ".bmp")
                     End If
                 End If
+                If ico IsNot Nothing Then ico.Dispose()
             End If
         End If
     End Sub
