@@ -359,58 +359,58 @@ Module Module1
 
                                 arrExportTabellen = New String(41) {}
                                 If Val(strDBVersion) = 8181 Then
-                                    arrExportTabellen(0) = "P_DB" & Chr(164) & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL'"
-                                    arrExportTabellen(1) = "P_NO" & Chr(164) & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL'"
-                                    arrExportTabellen(15) = "NM" & Chr(164) & "'SchNr','NL_Nr','Note','PF','NoSys'"
+                                    arrExportTabellen(0) = "P_DB" & FeldT & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL'"
+                                    arrExportTabellen(1) = "P_NO" & FeldT & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL'"
+                                    arrExportTabellen(15) = "NM" & FeldT & "'SchNr','NL_Nr','Note','PF','NoSys'"
                                 Else
-                                    arrExportTabellen(0) = "P_DB" & Chr(164) & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL','S1TwipsPerPixelX'"
-                                    arrExportTabellen(1) = "P_NO" & Chr(164) & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL','bE4_als_G1_ausgeben'"
-                                    arrExportTabellen(15) = "NM" & Chr(164) & "'SchNr','NL_Nr','Note','PF','NoSys','strRes1','Status'"
+                                    arrExportTabellen(0) = "P_DB" & FeldT & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL','S1TwipsPerPixelX'"
+                                    arrExportTabellen(1) = "P_NO" & FeldT & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL','bE4_als_G1_ausgeben'"
+                                    arrExportTabellen(15) = "NM" & FeldT & "'SchNr','NL_Nr','Note','PF','NoSys','strRes1','Status'"
                                 End If
                                 If Val(strDBVersion) < 8550 Then
-                                    arrExportTabellen(14) = "NL" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
-                                    arrExportTabellen(16) = "NL_NN" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
+                                    arrExportTabellen(14) = "NL" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
+                                    arrExportTabellen(16) = "NL_NN" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
                                 Else
-                                    arrExportTabellen(14) = "NL" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','strRes2','Status'"
-                                    arrExportTabellen(16) = "NL_NN" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','strRes2','Status'"
+                                    arrExportTabellen(14) = "NL" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','strRes2','Status'"
+                                    arrExportTabellen(16) = "NL_NN" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','strRes2','Status'"
                                 End If
-                                arrExportTabellen(2) = "P_WV" & Chr(164) & "'Tage','wvGrund'"
-                                arrExportTabellen(3) = "P_FZ" & Chr(164) & "'VorgabeEU','fzGrund','TageMit0'"
-                                arrExportTabellen(4) = "SJ" & Chr(164) & "'Schuljahr','sjBeginn','sjEnde'"
-                                arrExportTabellen(5) = "SC" & Chr(164) & "'SchNr','Name1','PLZ','Ort','GUID','IMPSchNr'"
-                                arrExportTabellen(6) = "CL_TX" & Chr(164) & "'SchNr','Nr','Bezeichnung','strRes1','lngRes1','strRes2','Status'"
-                                arrExportTabellen(7) = "CL" & Chr(164) & "'SchNr','TX_Nr','Nr','Wert','Datum','Bemerkung','Status'"
-                                arrExportTabellen(8) = "NS" & Chr(164) & "'SchNr','Datum'"
-                                arrExportTabellen(9) = "NU" & Chr(164) & "'SchNr','Klasse','Datum'"
-                                arrExportTabellen(10) = "NR" & Chr(164) & "'SchNr','Nr'"
-                                arrExportTabellen(11) = "NN" & Chr(164) & "'SchNr','Klasse','Gruppe','Fach','NotenNr','Inhalt','Art','Datum','Gewicht','LehrerNr','SchluesselNr','Bem1','Bem2','Bem3','BenDurch','BenGewicht','NSmitProzent','lngRes2','strRes1','Status'"
-                                arrExportTabellen(12) = "NO" & Chr(164) & "'SchNr','NotenNr','Nr','Note','PF','Bem1','strRes1','lngRes1','NoSys','NoSysNote','Status'"
-                                arrExportTabellen(13) = "ZE" & Chr(164) & "'SchNr','Nr','optKlasse','Fach','Jahreszeugnis','Note','Status'"
-                                arrExportTabellen(17) = "LE" & Chr(164) & "'SchNr','Nr','Nachname','Vorname'"
-                                arrExportTabellen(18) = "NY" & Chr(164) & "'SchNr','System'"
-                                arrExportTabellen(19) = "NX" & Chr(164) & "'SchNr','Klasse','System'"
-                                arrExportTabellen(20) = "TA" & Chr(164) & "'SchNr','Art','Gewicht','Kuerzel'"
-                                arrExportTabellen(21) = "FA" & Chr(164) & "'SchNr','Fach'"
-                                arrExportTabellen(22) = "WV" & Chr(164) & "'SchNr','Nr','Zaehler','Datum','Grund','Erledigt','Grund2','Dat_Mitteilung','lngRes','strRes','Dat_Erledigt','lngRes2','strRes2','Status'"
-                                arrExportTabellen(23) = "TX_WV" & Chr(164) & "'SchNr','strRes1'"
-                                arrExportTabellen(24) = "FZ" & Chr(164) & "'SchNr','Nr','lngRes2','vonDatum','bisDatum','Entschuldigt','Tage','Stunden','strRes2','Grund','Frei1','Dat_Entschuldigt','KZ','Schulstunde','Gruppe','Fach','Status'"
-                                arrExportTabellen(25) = "TX_FZ" & Chr(164) & "'SchNr','strRes1'"
-                                arrExportTabellen(26) = "DA" & Chr(164) & "'SchNr','Nr','Memo','Status'"
-                                arrExportTabellen(27) = "KL" & Chr(164) & "'SchNr','Klasse','Nr','Nachname','Vorname','Geschlecht','Strasse','PLZ','Ort','Geburtsdatum','Geburtsort','Eintritt','Austritt','Konfession','Staat','Erziehungsberechtigte','TelPrivat','TelGeschaeft','TelMobil','EMail','Frei1','Frei2','Frei3','Frei4','Frei5','Frei6','Status'"
-                                arrExportTabellen(28) = "KLGR" & Chr(164) & "'SchNr','Klasse','Art'"
-                                arrExportTabellen(29) = "GR" & Chr(164) & "'SchNr','Kuerzel','Nr','Nachname','Vorname','Klasse'"
-                                arrExportTabellen(30) = "NG" & Chr(164) & "'SchNr','Nr','Fach','intGewichtungsArt','Wert1','Wert2','Wert3','Wert4','Wert5'"
-                                arrExportTabellen(31) = "UP" & Chr(164) & "'SchNr','Datum','Stunde','ID','Fach','Thema','RA_Nr','lngRes1','Klasse','Status'"
-                                arrExportTabellen(32) = "UZ" & Chr(164) & "'SchNr','Stunde'"
-                                arrExportTabellen(33) = "UP_STD" & Chr(164) & "'SchNr','strRes1','strRes2'"
-                                arrExportTabellen(34) = "RA" & Chr(164) & "'SchNr','Nr'"
-                                arrExportTabellen(35) = "UP_KZ" & Chr(164) & "'SchNr','lngRes1','strRes1','Farbe1','Farbe'"
-                                arrExportTabellen(36) = "UP_TX" & Chr(164) & "'SchNr','Bezeichnung','Art','Art_Gruppe','Zeilen','Nr','Sort'"
-                                arrExportTabellen(37) = "UT" & Chr(164) & "'SchNr','UP_ID','TX_Nr','Sort','Text','Long','Status'"
-                                arrExportTabellen(38) = "KALE" & Chr(164) & "'Datum','Termin','Status'"
-                                arrExportTabellen(39) = "SB" & Chr(164) & "'SchNr','Nr','Bild','Status'"
-                                arrExportTabellen(40) = "S1" & Chr(164) & "'SchNr','Nr','Klasse','RA_Nr','Bildgroesse','Raumausrichtung','SNr','X','Y','Z','Status'"
-                                arrExportTabellen(41) = "SB3" & Chr(164) & "'SchNr','Nr','Bild','Status'"
+                                arrExportTabellen(2) = "P_WV" & FeldT & "'Tage','wvGrund'"
+                                arrExportTabellen(3) = "P_FZ" & FeldT & "'VorgabeEU','fzGrund','TageMit0'"
+                                arrExportTabellen(4) = "SJ" & FeldT & "'Schuljahr','sjBeginn','sjEnde'"
+                                arrExportTabellen(5) = "SC" & FeldT & "'SchNr','Name1','PLZ','Ort','GUID','IMPSchNr'"
+                                arrExportTabellen(6) = "CL_TX" & FeldT & "'SchNr','Nr','Bezeichnung','strRes1','lngRes1','strRes2','Status'"
+                                arrExportTabellen(7) = "CL" & FeldT & "'SchNr','TX_Nr','Nr','Wert','Datum','Bemerkung','Status'"
+                                arrExportTabellen(8) = "NS" & FeldT & "'SchNr','Datum'"
+                                arrExportTabellen(9) = "NU" & FeldT & "'SchNr','Klasse','Datum'"
+                                arrExportTabellen(10) = "NR" & FeldT & "'SchNr','Nr'"
+                                arrExportTabellen(11) = "NN" & FeldT & "'SchNr','Klasse','Gruppe','Fach','NotenNr','Inhalt','Art','Datum','Gewicht','LehrerNr','SchluesselNr','Bem1','Bem2','Bem3','BenDurch','BenGewicht','NSmitProzent','lngRes2','strRes1','Status'"
+                                arrExportTabellen(12) = "NO" & FeldT & "'SchNr','NotenNr','Nr','Note','PF','Bem1','strRes1','lngRes1','NoSys','NoSysNote','Status'"
+                                arrExportTabellen(13) = "ZE" & FeldT & "'SchNr','Nr','optKlasse','Fach','Jahreszeugnis','Note','Status'"
+                                arrExportTabellen(17) = "LE" & FeldT & "'SchNr','Nr','Nachname','Vorname'"
+                                arrExportTabellen(18) = "NY" & FeldT & "'SchNr','System'"
+                                arrExportTabellen(19) = "NX" & FeldT & "'SchNr','Klasse','System'"
+                                arrExportTabellen(20) = "TA" & FeldT & "'SchNr','Art','Gewicht','Kuerzel'"
+                                arrExportTabellen(21) = "FA" & FeldT & "'SchNr','Fach'"
+                                arrExportTabellen(22) = "WV" & FeldT & "'SchNr','Nr','Zaehler','Datum','Grund','Erledigt','Grund2','Dat_Mitteilung','lngRes','strRes','Dat_Erledigt','lngRes2','strRes2','Status'"
+                                arrExportTabellen(23) = "TX_WV" & FeldT & "'SchNr','strRes1'"
+                                arrExportTabellen(24) = "FZ" & FeldT & "'SchNr','Nr','lngRes2','vonDatum','bisDatum','Entschuldigt','Tage','Stunden','strRes2','Grund','Frei1','Dat_Entschuldigt','KZ','Schulstunde','Gruppe','Fach','Status'"
+                                arrExportTabellen(25) = "TX_FZ" & FeldT & "'SchNr','strRes1'"
+                                arrExportTabellen(26) = "DA" & FeldT & "'SchNr','Nr','Memo','Status'"
+                                arrExportTabellen(27) = "KL" & FeldT & "'SchNr','Klasse','Nr','Nachname','Vorname','Geschlecht','Strasse','PLZ','Ort','Geburtsdatum','Geburtsort','Eintritt','Austritt','Konfession','Staat','Erziehungsberechtigte','TelPrivat','TelGeschaeft','TelMobil','EMail','Frei1','Frei2','Frei3','Frei4','Frei5','Frei6','Status'"
+                                arrExportTabellen(28) = "KLGR" & FeldT & "'SchNr','Klasse','Art'"
+                                arrExportTabellen(29) = "GR" & FeldT & "'SchNr','Kuerzel','Nr','Nachname','Vorname','Klasse'"
+                                arrExportTabellen(30) = "NG" & FeldT & "'SchNr','Nr','Fach','intGewichtungsArt','Wert1','Wert2','Wert3','Wert4','Wert5'"
+                                arrExportTabellen(31) = "UP" & FeldT & "'SchNr','Datum','Stunde','ID','Fach','Thema','RA_Nr','lngRes1','Klasse','Status'"
+                                arrExportTabellen(32) = "UZ" & FeldT & "'SchNr','Stunde'"
+                                arrExportTabellen(33) = "UP_STD" & FeldT & "'SchNr','strRes1','strRes2'"
+                                arrExportTabellen(34) = "RA" & FeldT & "'SchNr','Nr'"
+                                arrExportTabellen(35) = "UP_KZ" & FeldT & "'SchNr','lngRes1','strRes1','Farbe1','Farbe'"
+                                arrExportTabellen(36) = "UP_TX" & FeldT & "'SchNr','Bezeichnung','Art','Art_Gruppe','Zeilen','Nr','Sort'"
+                                arrExportTabellen(37) = "UT" & FeldT & "'SchNr','UP_ID','TX_Nr','Sort','Text','Long','Status'"
+                                arrExportTabellen(38) = "KALE" & FeldT & "'Datum','Termin','Status'"
+                                arrExportTabellen(39) = "SB" & FeldT & "'SchNr','Nr','Bild','Status'"
+                                arrExportTabellen(40) = "S1" & FeldT & "'SchNr','Nr','Klasse','RA_Nr','Bildgroesse','Raumausrichtung','SNr','X','Y','Z','Status'"
+                                arrExportTabellen(41) = "SB3" & FeldT & "'SchNr','Nr','Bild','Status'"
 
                                 response_string = Kodieren("TBL" & FeldT & "start" & FeldT & "" & FeldT & "")
                                 SendData(response_string, response)
@@ -678,19 +678,19 @@ WeiterSync:
                                         Dim strDBVersion As String = Mid(strZeile, 11, 4)
                                         Dim dblDBV As Double = CDbl(strDBVersion)
                                         If dblDBV < 8400 Then
-                                            arrExportTabellen(0) = "P_DB" & Chr(164) & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL'"
-                                            arrExportTabellen(1) = "P_NO" & Chr(164) & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL'"
-                                            arrExportTabellen(15) = "NM" & Chr(164) & "'SchNr','NL_Nr','Note','PF','NoSys'"
+                                            arrExportTabellen(0) = "P_DB" & FeldT & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL'"
+                                            arrExportTabellen(1) = "P_NO" & FeldT & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL'"
+                                            arrExportTabellen(15) = "NM" & FeldT & "'SchNr','NL_Nr','Note','PF','NoSys'"
                                         Else
-                                            arrExportTabellen(0) = "P_DB" & Chr(164) & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL','S1TwipsPerPixelX'"
-                                            arrExportTabellen(1) = "P_NO" & Chr(164) & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL','bE4_als_G1_ausgeben'"
-                                            arrExportTabellen(15) = "NM" & Chr(164) & "'SchNr','NL_Nr','Note','PF','NoSys','strRes1','Status'"
+                                            arrExportTabellen(0) = "P_DB" & FeldT & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL','S1TwipsPerPixelX'"
+                                            arrExportTabellen(1) = "P_NO" & FeldT & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL','bE4_als_G1_ausgeben'"
+                                            arrExportTabellen(15) = "NM" & FeldT & "'SchNr','NL_Nr','Note','PF','NoSys','strRes1','Status'"
                                             If dblDBV < 8550 Then
-                                                arrExportTabellen(14) = "NL" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
-                                                arrExportTabellen(16) = "NL_NN" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
+                                                arrExportTabellen(14) = "NL" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
+                                                arrExportTabellen(16) = "NL_NN" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
                                             Else
-                                                arrExportTabellen(14) = "NL" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','strRes2','Status'"
-                                                arrExportTabellen(16) = "NL_NN" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','strRes2','Status'"
+                                                arrExportTabellen(14) = "NL" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','strRes2','Status'"
+                                                arrExportTabellen(16) = "NL_NN" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','strRes2','Status'"
                                             End If
 
                                         End If
@@ -699,7 +699,7 @@ WeiterSync:
                                     If Left(strZeile, 4) = "P_NO" Then
                                         Dim h = strZeile.Split(CChar(FeldT))
                                         If UBound(h) > 21 Then
-                                            arrExportTabellen(1) = "P_NO" & Chr(164) & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL','bE4_als_G1_ausgeben','bNMS_als_g_ausgeben'"
+                                            arrExportTabellen(1) = "P_NO" & FeldT & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL','bE4_als_G1_ausgeben','bNMS_als_g_ausgeben'"
                                         End If
                                     End If
 
@@ -866,7 +866,7 @@ WeiterSync:
         On Error Resume Next
         Dim ico As Image = Nothing
         If sData.Length > 0 Then
-            Dim arr() As String = sData.Split(CChar(Chr(164)))
+            Dim arr() As String = sData.Split(CChar(FeldT))
             sData = arr(3)
             Dim arrB() As Byte = Convert.FromBase64String(sData)
             If Not (((arrB Is Nothing)) OrElse (arrB.Length <= 0)) Then
@@ -1295,53 +1295,53 @@ CheckFurtherData:
                                 j = Val(strDBVersion)
                                 If j <= 8181 Then
                                     arrExportTabellen = New String(39) {}
-                                    arrExportTabellen(0) = "P_DB" & Chr(164) & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL'"
-                                    arrExportTabellen(1) = "P_NO" & Chr(164) & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL'"
-                                    arrExportTabellen(2) = "P_WV" & Chr(164) & "'Tage','wvGrund'"
-                                    arrExportTabellen(3) = "P_FZ" & Chr(164) & "'VorgabeEU','fzGrund','TageMit0'"
-                                    arrExportTabellen(4) = "SJ" & Chr(164) & "'Schuljahr','sjBeginn','sjEnde'"
-                                    arrExportTabellen(5) = "SC" & Chr(164) & "'SchNr','Name1','PLZ','Ort','GUID','IMPSchNr'"
-                                    arrExportTabellen(6) = "CL_TX" & Chr(164) & "'SchNr','Nr','Bezeichnung','strRes1','lngRes1','strRes2','Status'"
-                                    arrExportTabellen(7) = "CL" & Chr(164) & "'SchNr','TX_Nr','Nr','Wert','Datum','Bemerkung','Status'"
-                                    arrExportTabellen(8) = "NS" & Chr(164) & "'SchNr','Datum'"
-                                    arrExportTabellen(9) = "NU" & Chr(164) & "'SchNr','Klasse','Datum'"
-                                    arrExportTabellen(10) = "NR" & Chr(164) & "'SchNr','Nr'"
-                                    arrExportTabellen(11) = "NN" & Chr(164) & "'SchNr','Klasse','Gruppe','Fach','NotenNr','Inhalt','Art','Datum','Gewicht','LehrerNr','SchluesselNr','Bem1','Bem2','Bem3','BenDurch','BenGewicht','NSmitProzent','lngRes2','strRes1','Status'"
-                                    arrExportTabellen(12) = "NO" & Chr(164) & "'SchNr','NotenNr','Nr','Note','PF','Bem1','strRes1','lngRes1','NoSys','NoSysNote','Status'"
-                                    arrExportTabellen(13) = "ZE" & Chr(164) & "'SchNr','Nr','optKlasse','Fach','Jahreszeugnis','Note','Status'"
-                                    arrExportTabellen(14) = "NL" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
+                                    arrExportTabellen(0) = "P_DB" & FeldT & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL'"
+                                    arrExportTabellen(1) = "P_NO" & FeldT & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL'"
+                                    arrExportTabellen(2) = "P_WV" & FeldT & "'Tage','wvGrund'"
+                                    arrExportTabellen(3) = "P_FZ" & FeldT & "'VorgabeEU','fzGrund','TageMit0'"
+                                    arrExportTabellen(4) = "SJ" & FeldT & "'Schuljahr','sjBeginn','sjEnde'"
+                                    arrExportTabellen(5) = "SC" & FeldT & "'SchNr','Name1','PLZ','Ort','GUID','IMPSchNr'"
+                                    arrExportTabellen(6) = "CL_TX" & FeldT & "'SchNr','Nr','Bezeichnung','strRes1','lngRes1','strRes2','Status'"
+                                    arrExportTabellen(7) = "CL" & FeldT & "'SchNr','TX_Nr','Nr','Wert','Datum','Bemerkung','Status'"
+                                    arrExportTabellen(8) = "NS" & FeldT & "'SchNr','Datum'"
+                                    arrExportTabellen(9) = "NU" & FeldT & "'SchNr','Klasse','Datum'"
+                                    arrExportTabellen(10) = "NR" & FeldT & "'SchNr','Nr'"
+                                    arrExportTabellen(11) = "NN" & FeldT & "'SchNr','Klasse','Gruppe','Fach','NotenNr','Inhalt','Art','Datum','Gewicht','LehrerNr','SchluesselNr','Bem1','Bem2','Bem3','BenDurch','BenGewicht','NSmitProzent','lngRes2','strRes1','Status'"
+                                    arrExportTabellen(12) = "NO" & FeldT & "'SchNr','NotenNr','Nr','Note','PF','Bem1','strRes1','lngRes1','NoSys','NoSysNote','Status'"
+                                    arrExportTabellen(13) = "ZE" & FeldT & "'SchNr','Nr','optKlasse','Fach','Jahreszeugnis','Note','Status'"
+                                    arrExportTabellen(14) = "NL" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
 
                                     Dim strUsr As Object = strVersion
                                     strUsr = Replace(strUsr, ".", "")
                                     If strUsr >= 1400 Then
-                                        arrExportTabellen(15) = "NM" & Chr(164) & "'SchNr','NL_Nr','Note','PF','NoSys','strRes1','Status'"
+                                        arrExportTabellen(15) = "NM" & FeldT & "'SchNr','NL_Nr','Note','PF','NoSys','strRes1','Status'"
                                     Else
-                                        arrExportTabellen(15) = "NM" & Chr(164) & "'SchNr','NL_Nr','Note','PF','NoSys'"
+                                        arrExportTabellen(15) = "NM" & FeldT & "'SchNr','NL_Nr','Note','PF','NoSys'"
                                     End If
-                                    arrExportTabellen(16) = "NL_NN" & Chr(164) & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
-                                    arrExportTabellen(17) = "LE" & Chr(164) & "'SchNr','Nr','Nachname','Vorname'"
-                                    arrExportTabellen(18) = "NY" & Chr(164) & "'SchNr','System'"
-                                    arrExportTabellen(19) = "NX" & Chr(164) & "'SchNr','Klasse','System'"
-                                    arrExportTabellen(20) = "TA" & Chr(164) & "'SchNr','Art','Gewicht','Kuerzel'"
-                                    arrExportTabellen(21) = "FA" & Chr(164) & "'SchNr','Fach'"
-                                    arrExportTabellen(22) = "WV" & Chr(164) & "'SchNr','Nr','Zaehler','Datum','Grund','Erledigt','Grund2','Dat_Mitteilung','lngRes','strRes','Dat_Erledigt','lngRes2','strRes2','Status'"
-                                    arrExportTabellen(23) = "TX_WV" & Chr(164) & "'SchNr','strRes1'"
-                                    arrExportTabellen(24) = "FZ" & Chr(164) & "'SchNr','Nr','lngRes2','vonDatum','bisDatum','Entschuldigt','Tage','Stunden','strRes2','Grund','Frei1','Dat_Entschuldigt','KZ','Schulstunde','Gruppe','Fach','Status'"
-                                    arrExportTabellen(25) = "TX_FZ" & Chr(164) & "'SchNr','strRes1'"
-                                    arrExportTabellen(26) = "DA" & Chr(164) & "'SchNr','Nr','Memo','Status'"
-                                    arrExportTabellen(27) = "KL" & Chr(164) & "'SchNr','Klasse','Nr','Nachname','Vorname','Geschlecht','Straße','PLZ','Ort','Geburtsdatum','Geburtsort','Eintritt','Austritt','Konfession','Staat','Erziehungsberechtigte','TelPrivat','TelGeschaeft','TelMobil','EMail','Frei1','Frei2','Frei3','Frei4','Frei5','Frei6','Status'"
-                                    arrExportTabellen(28) = "KLGR" & Chr(164) & "'SchNr','Klasse','Art'"
-                                    arrExportTabellen(29) = "GR" & Chr(164) & "'SchNr','Kuerzel','Nr','Nachname','Vorname','Klasse'"
-                                    arrExportTabellen(30) = "NG" & Chr(164) & "'SchNr','Nr','Fach','intGewichtungsArt','Wert1','Wert2','Wert3','Wert4','Wert5'"
-                                    arrExportTabellen(31) = "UP" & Chr(164) & "'SchNr','Datum','Stunde','ID','Fach','Thema','RA_Nr','lngRes1','Klasse','Status'"
-                                    arrExportTabellen(32) = "UZ" & Chr(164) & "'SchNr','Stunde'"
-                                    arrExportTabellen(33) = "UP_STD" & Chr(164) & "'SchNr','strRes1','strRes2'"
-                                    arrExportTabellen(34) = "RA" & Chr(164) & "'SchNr','Nr'"
-                                    arrExportTabellen(35) = "UP_KZ" & Chr(164) & "'SchNr','lngRes1','strRes1','Farbe1','Farbe'"
-                                    arrExportTabellen(36) = "UP_TX" & Chr(164) & "'SchNr','Bezeichnung','Art','Art_Gruppe','Zeilen','Nr'"
-                                    arrExportTabellen(37) = "UT" & Chr(164) & "'SchNr','UP_ID','TX_Nr','Sort','Text','Long','Status'"
-                                    arrExportTabellen(38) = "KALE" & Chr(164) & "'Datum','Termin','Status'"
-                                    arrExportTabellen(39) = "SB" & Chr(164) & "'SchNr','Nr','Bild','Status'"
+                                    arrExportTabellen(16) = "NL_NN" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
+                                    arrExportTabellen(17) = "LE" & FeldT & "'SchNr','Nr','Nachname','Vorname'"
+                                    arrExportTabellen(18) = "NY" & FeldT & "'SchNr','System'"
+                                    arrExportTabellen(19) = "NX" & FeldT & "'SchNr','Klasse','System'"
+                                    arrExportTabellen(20) = "TA" & FeldT & "'SchNr','Art','Gewicht','Kuerzel'"
+                                    arrExportTabellen(21) = "FA" & FeldT & "'SchNr','Fach'"
+                                    arrExportTabellen(22) = "WV" & FeldT & "'SchNr','Nr','Zaehler','Datum','Grund','Erledigt','Grund2','Dat_Mitteilung','lngRes','strRes','Dat_Erledigt','lngRes2','strRes2','Status'"
+                                    arrExportTabellen(23) = "TX_WV" & FeldT & "'SchNr','strRes1'"
+                                    arrExportTabellen(24) = "FZ" & FeldT & "'SchNr','Nr','lngRes2','vonDatum','bisDatum','Entschuldigt','Tage','Stunden','strRes2','Grund','Frei1','Dat_Entschuldigt','KZ','Schulstunde','Gruppe','Fach','Status'"
+                                    arrExportTabellen(25) = "TX_FZ" & FeldT & "'SchNr','strRes1'"
+                                    arrExportTabellen(26) = "DA" & FeldT & "'SchNr','Nr','Memo','Status'"
+                                    arrExportTabellen(27) = "KL" & FeldT & "'SchNr','Klasse','Nr','Nachname','Vorname','Geschlecht','Straße','PLZ','Ort','Geburtsdatum','Geburtsort','Eintritt','Austritt','Konfession','Staat','Erziehungsberechtigte','TelPrivat','TelGeschaeft','TelMobil','EMail','Frei1','Frei2','Frei3','Frei4','Frei5','Frei6','Status'"
+                                    arrExportTabellen(28) = "KLGR" & FeldT & "'SchNr','Klasse','Art'"
+                                    arrExportTabellen(29) = "GR" & FeldT & "'SchNr','Kuerzel','Nr','Nachname','Vorname','Klasse'"
+                                    arrExportTabellen(30) = "NG" & FeldT & "'SchNr','Nr','Fach','intGewichtungsArt','Wert1','Wert2','Wert3','Wert4','Wert5'"
+                                    arrExportTabellen(31) = "UP" & FeldT & "'SchNr','Datum','Stunde','ID','Fach','Thema','RA_Nr','lngRes1','Klasse','Status'"
+                                    arrExportTabellen(32) = "UZ" & FeldT & "'SchNr','Stunde'"
+                                    arrExportTabellen(33) = "UP_STD" & FeldT & "'SchNr','strRes1','strRes2'"
+                                    arrExportTabellen(34) = "RA" & FeldT & "'SchNr','Nr'"
+                                    arrExportTabellen(35) = "UP_KZ" & FeldT & "'SchNr','lngRes1','strRes1','Farbe1','Farbe'"
+                                    arrExportTabellen(36) = "UP_TX" & FeldT & "'SchNr','Bezeichnung','Art','Art_Gruppe','Zeilen','Nr'"
+                                    arrExportTabellen(37) = "UT" & FeldT & "'SchNr','UP_ID','TX_Nr','Sort','Text','Long','Status'"
+                                    arrExportTabellen(38) = "KALE" & FeldT & "'Datum','Termin','Status'"
+                                    arrExportTabellen(39) = "SB" & FeldT & "'SchNr','Nr','Bild','Status'"
                                 End If
                                 datarequest = Kodieren("TBL" & FeldT & "start" & FeldT & "" & FeldT & "")
                                 send = Encoding.UTF8.GetBytes(datarequest)
