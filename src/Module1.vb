@@ -73,11 +73,11 @@ Module Module1
         If Directory.Exists(strBildPfad) = False Then Directory.CreateDirectory(strBildPfad)
         If Directory.Exists(strBildPfadImport) = False Then Directory.CreateDirectory(strBildPfadImport)
 
-        Dim strCommand As Object
+        Dim strCommand As String
         strCommand = Command()
         If strCommand <> "" Then
             Dim iCount As Integer
-            Dim Arguments As Object
+            Dim Arguments() As String
             Dim x As String
             Arguments = Split(strCommand, "/")
 
@@ -146,9 +146,9 @@ Module Module1
         Console.WriteLine("Warte auf Verbindungsaufbau vom Smartphone... ")
 
         If strProtokoll = "socket" Then
-            Main_socket(strPort, strIPAddresse, CStr(strCommand))
+            Main_socket(strPort, strIPAddresse, strCommand)
         Else
-            Main_http(strPort, strIPAddresse, CStr(strCommand))
+            Main_http(strPort, strIPAddresse, strCommand)
         End If
 
     End Sub
@@ -169,7 +169,7 @@ Module Module1
         Dim listener As New System.Net.HttpListener
         listener.Prefixes.Add(strPrefix)
 
-        Dim objWriter As Object
+        Dim objWriter As StreamWriter
 
         If Not System.Net.HttpListener.IsSupported Then
             Console.WriteLine("SchulfixAppSync benötigt mindestens Windows XP SP2, Server 2003, oder höher")
@@ -445,7 +445,7 @@ Module Module1
                                         Base64ToImage(arrImport(z).ToString)
                                     End If
                                     If Left(arrImport(z), 3) = "SB3" And bBildSB3 Then
-                                        Dim arrB() As Object = arrImport(z).Split(CChar(FeldT))
+                                        Dim arrB() As String = arrImport(z).Split(CChar(FeldT))
                                         Dim strNR As String = arrB(1) & "_" & arrB(2)
                                         strArten &= strNR & FeldT
                                     End If
@@ -497,7 +497,7 @@ Module Module1
                                     Dim strBildDaten As String = arrImportDaten(ExportIndex)
                                     If Left(strBildDaten, 2) = "SB" Then
                                         ReDim Preserve arrBilder(UBound(arrBilder) + 1)
-                                        Dim arrBilddaten() As Object = strBildDaten.Split(CChar(FeldT))
+                                        Dim arrBilddaten() As String = strBildDaten.Split(CChar(FeldT))
                                         Dim strBild As String = arrBilddaten(1) & "_" & arrBilddaten(2) & ".bmp"
                                         arrBilder(UBound(arrBilder)) = strBild
                                     End If
@@ -547,7 +547,7 @@ Module Module1
 
                                                 If k2 <= 0 Then
                                                     If System.IO.File.Exists(strBildPfad & arrBilder(j)) Then
-                                                        Dim bmpImage As Object
+                                                        Dim bmpImage As Bitmap
                                                         bmpImage = New Bitmap(strBildPfad & arrBilder(j))
                                                         strNachricht = BitmapToBase64(bmpImage)
                                                         bmpImage.Dispose()
@@ -572,23 +572,23 @@ Module Module1
                                     End If
 
                                     If response_string <> "" Then
-                                        response_string = (Kodieren(response_string))
+                                        response_string = Kodieren(response_string)
                                     Else
                                         response_string = "EXP" & FeldT & "start"
-                                        response_string = (Kodieren(response_string))
+                                        response_string = Kodieren(response_string)
                                     End If
                                     SendData(response_string, response)
                                     Console.Write("(Bild: " & ExportIndexBilder.ToString & " / " & UBound(arrBilder).ToString & ") ")
                                 Else
                                     response_string = "EXP" & FeldT & "start"
-                                    response_string = (Kodieren(response_string))
+                                    response_string = Kodieren(response_string)
                                     SendData(response_string, response)
                                 End If
                                 ExportIndexBilder = ExportIndexBilder + 1
                                 GoTo ExportWeiter
                             End If
                             bBildSend = False
-                            response_string = (Kodieren("Daten komplett uebertragen"))
+                            response_string = Kodieren("Daten komplett uebertragen")
                             SendData(response_string, response)
                             Console.WriteLine("")
                             Console.WriteLine("Daten wurden an das Smartphone übertragen...")
@@ -716,13 +716,13 @@ WeiterSync:
                                     SendData(response_string, response)
 
                                 Case "PasswordResetOK"
-                                    response_string = (Kodieren(strSocket))
+                                    response_string = Kodieren(strSocket)
                                     SendData(response_string, response)
                                     Console.WriteLine("")
                                     Console.WriteLine("Passwort-Reset wurde von der PC-Version akzeptiert!")
                                     bSyncLaeuft = False
                                 Case "PasswordResetFAILED"
-                                    response_string = (Kodieren(strSocket))
+                                    response_string = Kodieren(strSocket)
                                     SendData(response_string, response)
                                     Console.WriteLine("")
                                     Console.WriteLine("Passwort-Reset wurde von der PC-Version NICHT akzeptiert!")
@@ -1065,7 +1065,7 @@ L0:
             ImportIndex = 0
             ExportIndex = 0
             ExportIndexBilder = 0
-            Dim n
+            Dim n As String
 
             While (True)
                 client = Server.AcceptTcpClient()
@@ -1086,7 +1086,7 @@ L0:
                 Dim key2 As String = ""
 
                 For j As Integer = 0 To lines.Length() - 1
-                    Dim index As Object = lines(j).IndexOf(":")
+                    Dim index As Integer = lines(j).IndexOf(":")
                     If index = -1 Then
                         Continue For
                     End If
@@ -1128,7 +1128,7 @@ L0:
                     End If
                 Next
                 If wordcount1 > 0 Then
-                    maxwidth = CType(Convert.ToInt64(strLen1) / CDbl(wordcount1), UInt32)
+                    maxwidth = CType(Convert.ToInt64(strLen1) / wordcount1, UInt32)
                 End If
 
                 Dim strLen2 As String = ""
@@ -1141,7 +1141,7 @@ L0:
                     End If
                 Next
                 If wordcount2 > 0 Then
-                    maxheight = CType(Convert.ToInt64(strLen2) / CDbl(wordcount2), UInt32)
+                    maxheight = CType(Convert.ToInt64(strLen2) / wordcount2, UInt32)
                 End If
 
                 Dim Array1 As Byte() = New Byte(16 - 1) {}
@@ -1311,7 +1311,7 @@ CheckFurtherData:
                                     arrExportTabellen(13) = "ZE" & FeldT & "'SchNr','Nr','optKlasse','Fach','Jahreszeugnis','Note','Status'"
                                     arrExportTabellen(14) = "NL" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
 
-                                    Dim strUsr As Object = strVersion
+                                    Dim strUsr As String = strVersion
                                     strUsr = Replace(strUsr, ".", "")
                                     If strUsr >= 1400 Then
                                         arrExportTabellen(15) = "NM" & FeldT & "'SchNr','NL_Nr','Note','PF','NoSys','strRes1','Status'"
