@@ -619,7 +619,6 @@ Module Module1
                                             If arrImportDaten(k) <> "" Then
                                                 Dim strTest As String = SatzT & "EXP" & FeldT
                                                 Dim str1 As String = arrImportDaten(k).Replace(Chr(34), "'")
-                                                str1.Replace(Chr(34), "'")
                                                 strTest &= str1
                                                 If (response_string.Length + strTest.Length) < maxL Then
                                                     response_string &= strTest
@@ -910,9 +909,7 @@ WeiterSync:
             strCMD = "/smph:" & vbTab & Replace(strUser, vbTab, "") & vbTab & Replace(strPWD, vbTab, "") & vbTab & strPWD_PC
         End If
 
-        Dim MyProc As New Process()
-        MyProc.StartInfo.WindowStyle = ProcessWindowStyle.Normal
-        MyProc = Process.Start(strSchulfixPfad, strCMD)
+        Dim MyProc As Process = Process.Start(strSchulfixPfad, strCMD)
         MyProc.WaitForExit()
         bSchulfixLaeuft = False
 
@@ -1047,8 +1044,7 @@ L0:
         Dim Port As Integer = CInt(strPort)
         Dim IPAdress As IPAddress = IPAddress.Parse("0.0.0.0")
 
-        Dim Server As TcpListener = Nothing
-        Server = New TcpListener(IPAdress, Port)
+        Dim Server As New TcpListener(IPAdress, Port)
         Server.Start()
         Try
             Dim bytes(1024) As Byte
@@ -1106,7 +1102,6 @@ L0:
                             key1 = arr(1)
                             Dim GUID As String = "258EAFA5-E914-47DA-95CA-C5AB0DC85B11"
                             Dim digest As SHA1 = SHA1.Create()
-                            Dim provider As New SHA1CryptoServiceProvider
                             Dim accept_key As [Byte]() = Encoding.UTF8.GetBytes(key1.ToString + GUID)
                             accept_key = digest.ComputeHash(accept_key)
                             n = Convert.ToBase64String(accept_key)
@@ -1432,7 +1427,7 @@ CheckFurtherData:
                             ExportIndex = 0
                             If AufrufUsr <> "" Then
                                 strCommand = "/usr=" & AufrufUsr & "/pwd=" & AufrufPwd
-                                Dim MyProc As Process = Process.Start(strSchulfixPfad, strCommand)
+                                Process.Start(strSchulfixPfad, strCommand)
                                 End
                             End If
                         Else
