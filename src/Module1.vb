@@ -155,7 +155,7 @@ Module Module1
 
     Public Sub Main_http(ByVal strPort As String, ByVal strIP As String, ByVal strCommand As String)
 
-        Dim strSocket As String = "8181"
+        Dim strSchulfixAntwort As String = "8181"
         Dim bBildSend As Boolean = False
         Dim bBildSB3 As Boolean = False
 
@@ -314,7 +314,7 @@ Module Module1
                                         Console.WriteLine("ungültiges Server-Passwort vom Smartphone empfangen...")
                                         bSyncLaeuft = False
                                     Else
-                                        strSocket = ""
+                                        strSchulfixAntwort = ""
                                         DateiLöschen(strImportFile)
                                         DateiLöschen(strExportFile)
                                         DateiLöschen(strSchulfixLogFile)
@@ -424,8 +424,8 @@ Module Module1
                                 Dim fsExportMode As New FileStream(strImportFile, FileMode.Create)
                                 Dim swExport As New StreamWriter(fsExportMode, Encoding.Default)
                                 arrImport = strImportDaten.Split(CChar(SatzT))
-                                Dim strP3 As Long = InStr(SatzT & strImportDaten, SatzT & "SB3" & FeldT, CompareMethod.Binary)
-                                If strP3 > 0 Then strImportDaten = Left(strImportDaten, strP3 - 1)
+                                Dim lngP3 As Long = InStr(SatzT & strImportDaten, SatzT & "SB3" & FeldT, CompareMethod.Binary)
+                                If lngP3 > 0 Then strImportDaten = Left(strImportDaten, lngP3 - 1)
 
                                 swExport.WriteLine(strImportDaten)
                                 swExport.Close()
@@ -652,11 +652,11 @@ ExportWeiter:
 WeiterSync:
                         bNurVorschau = False
 
-                        If strSocket = "" Then strSocket = Schulfix_Starten()
+                        If strSchulfixAntwort = "" Then strSchulfixAntwort = Schulfix_Starten()
 
                         If bBildSend Then
                         Else
-                            Select Case strSocket
+                            Select Case strSchulfixAntwort
                                 Case "WARTEN"
                                 Case "OK"
                                     request = ""
@@ -674,8 +674,8 @@ WeiterSync:
 
                                     Dim strZeile As String = arrImportDaten(1).Replace(Chr(34), "'")
                                     If Left(strZeile, 4) = "P_DB" Then
-                                        Dim strDBVersion As String = Mid(strZeile, 11, 4)
-                                        Dim dblDBV As Double = CDbl(strDBVersion)
+                                        Dim strPCDBVersion As String = Mid(strZeile, 11, 4)
+                                        Dim dblDBV As Double = CDbl(strPCDBVersion)
                                         If dblDBV < 8400 Then
                                             arrExportTabellen(0) = "P_DB" & FeldT & "'PCDBVers','DBMin','User','lngDate','MobileGUID','PCGUID','bModul','bCL'"
                                             arrExportTabellen(1) = "P_NO" & FeldT & "'bPlusMinus','dblNotePlus','dblNoteMinus','KeyDurchschnitt','bDurchRundenN','intNachkomma','bDurchRundenU','intNachkommaUA','bDurchUA_Gewichten','bbenDurchU_nurSEK','bDurch_Gewicht_Erstellen','dblDurch_Gewicht_HJ1','dblDurch_Gewicht_HJ2','n5abrundenN','n5abrundenU','n5abrundenNK','n5abrundenKL','bDurchRundenKL','intNachkommaKL'"
@@ -715,13 +715,13 @@ WeiterSync:
                                     SendData(response_string, response)
 
                                 Case "PasswordResetOK"
-                                    response_string = Kodieren(strSocket)
+                                    response_string = Kodieren(strSchulfixAntwort)
                                     SendData(response_string, response)
                                     Console.WriteLine("")
                                     Console.WriteLine("Passwort-Reset wurde von der PC-Version akzeptiert!")
                                     bSyncLaeuft = False
                                 Case "PasswordResetFAILED"
-                                    response_string = Kodieren(strSocket)
+                                    response_string = Kodieren(strSchulfixAntwort)
                                     SendData(response_string, response)
                                     Console.WriteLine("")
                                     Console.WriteLine("Passwort-Reset wurde von der PC-Version NICHT akzeptiert!")
@@ -1055,13 +1055,13 @@ L0:
             Dim client As TcpClient
 
             Dim i As Integer
-            Dim maxwidth As UInt32
-            Dim maxheight As UInt32
+            Dim keyNumber1 As UInt32
+            Dim keyNumber2 As UInt32
 
             ImportIndex = 0
             ExportIndex = 0
             ExportIndexBilder = 0
-            Dim n As String
+            Dim strAcceptKey As String
 
             While (True)
                 client = Server.AcceptTcpClient()
@@ -1074,7 +1074,7 @@ L0:
                 request = request.Replace(vbCr, "").Trim
 
 
-                Dim lines As String() = request.Split(New [Char]() {Chr(10)})
+                Dim lines As String() = request.Split(CChar(vbLf))
 
                 request = ""
                 Dim origin As String = ""
@@ -1104,8 +1104,8 @@ L0:
                             Dim digest As SHA1 = SHA1.Create()
                             Dim accept_key As [Byte]() = Encoding.UTF8.GetBytes(key1.ToString + GUID)
                             accept_key = digest.ComputeHash(accept_key)
-                            n = Convert.ToBase64String(accept_key)
-                            Dim you_get As String = "HTTP/1.1 101 Switching Protocols" + vbCr & vbLf + "Upgrade: websocket" + vbCr & vbLf + "Connection: Upgrade" + vbCr & vbLf + "Sec-WebSocket-Accept: " + n + vbCr & vbLf + vbCr & vbLf
+                            strAcceptKey = Convert.ToBase64String(accept_key)
+                            Dim you_get As String = "HTTP/1.1 101 Switching Protocols" + vbCr & vbLf + "Upgrade: websocket" + vbCr & vbLf + "Connection: Upgrade" + vbCr & vbLf + "Sec-WebSocket-Accept: " + strAcceptKey + vbCr & vbLf + vbCr & vbLf
                             Dim str_send As [Byte]() = Encoding.UTF8.GetBytes(you_get)
                             stream.Write(str_send, 0, str_send.Length)
                             Console.WriteLine("Das Protokoll, mit dem Ihr Smartphone sendet, wird nicht unterstützt!")
@@ -1123,7 +1123,7 @@ L0:
                     End If
                 Next
                 If wordcount1 > 0 Then
-                    maxwidth = CType(Convert.ToInt64(strLen1) / wordcount1, UInt32)
+                    keyNumber1 = CType(Convert.ToInt64(strLen1) / wordcount1, UInt32)
                 End If
 
                 Dim strLen2 As String = ""
@@ -1136,12 +1136,12 @@ L0:
                     End If
                 Next
                 If wordcount2 > 0 Then
-                    maxheight = CType(Convert.ToInt64(strLen2) / wordcount2, UInt32)
+                    keyNumber2 = CType(Convert.ToInt64(strLen2) / wordcount2, UInt32)
                 End If
 
                 Dim Array1 As Byte() = New Byte(16 - 1) {}
-                Dim array2 As Byte() = BitConverter.GetBytes(maxwidth)
-                Dim array3 As Byte() = BitConverter.GetBytes(maxheight)
+                Dim array2 As Byte() = BitConverter.GetBytes(keyNumber1)
+                Dim array3 As Byte() = BitConverter.GetBytes(keyNumber2)
                 Array.Reverse(array2)
                 Array.Reverse(array3)
                 array2.CopyTo(Array1, 0)
@@ -1306,9 +1306,9 @@ CheckFurtherData:
                                     arrExportTabellen(13) = "ZE" & FeldT & "'SchNr','Nr','optKlasse','Fach','Jahreszeugnis','Note','Status'"
                                     arrExportTabellen(14) = "NL" & FeldT & "'SchNr','NotenNr','Nr','Name','PF','Art','maxWert','n1','n2','n3','n4','n5','Notenabzug','Fehlerabzug','Fehlerschwelle','lngRes1','Status'"
 
-                                    Dim strUsr As String = strVersion
-                                    strUsr = Replace(strUsr, ".", "")
-                                    If strUsr >= 1400 Then
+                                    Dim strVers As String = strVersion
+                                    strVers = Replace(strVers, ".", "")
+                                    If strVers >= 1400 Then
                                         arrExportTabellen(15) = "NM" & FeldT & "'SchNr','NL_Nr','Note','PF','NoSys','strRes1','Status'"
                                     Else
                                         arrExportTabellen(15) = "NM" & FeldT & "'SchNr','NL_Nr','Note','PF','NoSys'"
@@ -1457,8 +1457,8 @@ ExportWeiter:
 
                         bNurVorschau = False
 
-                        Dim strSocket As String = Schulfix_Starten()
-                        Select Case strSocket
+                        Dim strSchulfixAntwort As String = Schulfix_Starten()
+                        Select Case strSchulfixAntwort
                             Case "WARTEN"
 
                             Case "OK"
